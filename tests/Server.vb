@@ -25,7 +25,7 @@ Public Module Server
 
     ''' <summary>The fields.txt of every entry in the archive "Archiv" whose Subject is the one given.</summary>
     Public Function ArchiveEntries(ByVal Subject As String) As List(Of String)
-        Return Directory.GetDirectories(Path.Combine(Root, "Archiv")).Where(Function(Entry) File.ReadAllLines(Path.Combine(Entry, "fields.txt")).Contains("Subject=" & Subject)).ToList()
+        Return Directory.GetDirectories(Path.Combine(Root, "Archiv")).Where(Function(Entry) File.Exists(Path.Combine(Entry, "fields.txt")) AndAlso File.ReadAllLines(Path.Combine(Entry, "fields.txt")).Contains("Subject=" & Subject)).ToList()
     End Function
 
     ''' <summary>Copies the TIF of data/ with that many pages (1 or 2) to FileName.</summary>

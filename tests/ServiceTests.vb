@@ -72,4 +72,37 @@ Public Class ServiceTests
         Assert.Equal(0, Install.ExitCode)
         Assert.Contains("OnAfterInstall", Output)
     End Sub
+
+    <Fact>
+    Public Sub StartenHandlesWaitingScansAndNewFaxes()
+        Dim Work As String = Server.NewFolder()
+        Dim DocFolder As String = Directory.CreateDirectory(Path.Combine(Work, "doc")).FullName
+        Dim FaxFolder As String = Directory.CreateDirectory(Path.Combine(Work, "fax")).FullName
+        Dim Jobs As New DAL.MFP4David_plus.DAL.Settings.WorkManager
+        Jobs.Add("doc", DocFolder, "Archiv")
+        Jobs.Add("fax", FaxFolder, "")
+        Jobs.save(Path.Combine(Work, "Work.xml"))
+        Dim Users As New DAL.MFP4David_plus.DAL.Settings.UserManager
+        Users.Add("meier", "Hans Meier", False)
+        Users.sav(Path.Combine(Work, "User.xml"))
+        Server.WriteTif(Path.Combine(DocFolder, "waiting.tif"), 1)
+        File.WriteAllText(Path.Combine(DocFolder, "waiting.hps"), "")
+        Dim OrderFile As String = Path.Combine(Root, "Apps/Faxware/Out/Api/dropped")
+
+        ' Without OnStart, Starten reads its files from the current folder; the handlers log there
+        ' too, so it is left there.
+        Environment.CurrentDirectory = Work
+        Call New Service().Starten()
+        Server.WriteTif(Path.Combine(FaxFolder, "dropped.tif"), 1)
+        File.WriteAllLines(Path.Combine(FaxFolder, "dropped.hpf"), {"##UserName meier", "##Filename dropped.tif", "##dial 0305"})
+        ' Both files are deleted once they have been handled.
+        Dim Deadline As Date = Now.AddSeconds(60)
+        Do Until Directory.GetFiles(DocFolder).Length + Directory.GetFiles(FaxFolder).Length = 0 OrElse Now > Deadline
+            Threading.Thread.Sleep(500)
+        Loop
+
+        Assert.NotEmpty(Server.ArchiveEntries("waiting"))
+        Assert.Contains("@@Owner Hans Meier", File.ReadAllLines(OrderFile))
+        Assert.Contains("Dienst gestartet", File.ReadAllText(Path.Combine(Work, "log.txt")))
+    End Sub
 End Class

@@ -61,9 +61,9 @@ Namespace David
 
             Dim SITTOldDocument As String = My.Computer.FileSystem.GetFileInfo(FullFileNameHPF).DirectoryName & "\" & SITTNewSetting.Image
 
-            ' The trailing backslash keeps a sibling folder with the same prefix, such as "C:\in2"
+            ' The trailing separator keeps a sibling folder with the same prefix, such as "C:\in2"
             ' for "C:\in", from passing.
-            Dim HPFDirectory As String = IO.Path.GetFullPath(fi.Directory.FullName).TrimEnd("\"c) & "\"
+            Dim HPFDirectory As String = IO.Path.GetFullPath(fi.Directory.FullName).TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
             ' Rejects image names such as "..\x.tif" that resolve outside the .hpf directory.
             If Not IO.Path.GetFullPath(SITTOldDocument).StartsWith(HPFDirectory, StringComparison.OrdinalIgnoreCase) Then
                 Throw New IO.IOException("Der Bildpfad liegt außerhalb des Verzeichnisses der Faxdatei: " & SITTNewSetting.Image)

@@ -19,6 +19,8 @@ Namespace Image
             If My.Computer.FileSystem.GetFileInfo(FullFileName).Extension.ToLower <> ".tif" Then Throw New Exception("Datentyp des Sourcefiles ist ungültig")
             If String.IsNullOrEmpty(NewFilePath) Then Throw New Exception("Es wurde kein Zielpfad angeben")
             If String.IsNullOrEmpty(FullFileName) Then Throw New Exception("Es wurde keine Quelldatei angeben")
+            ' GDI+ takes the path as it is, so it gets the full path with the system's separators.
+            NewFilePath = Path.GetFullPath(NewFilePath)
 
             ' GDI+ needs the stream to stay open for the Bitmap's whole lifetime, so it is closed
             ' only after the saves.
