@@ -26,9 +26,10 @@ Public Class LicenceTests
     <Fact>
     Public Sub ErrorStateBeforeVersion7ComesFromTheDescription()
         WithSetting("DVAPI32_VERSION", "6", Sub()
-                                                  Dim First As String = Nothing
-                                                  WithSetting("DVAPI32_DESCRIPTION", "Firma A", Sub() First = Api.ErrorState())
-                                                  WithSetting("DVAPI32_DESCRIPTION", "Firma B", Sub() Assert.NotEqual(First, Api.ErrorState()))
+                                                  Environment.SetEnvironmentVariable("DVAPI32_DESCRIPTION", "Firma A")
+                                                  Dim First As String = Api.ErrorState()
+                                                  Environment.SetEnvironmentVariable("DVAPI32_DESCRIPTION", "Firma B")
+                                                  Assert.NotEqual(First, Api.ErrorState())
                                                   Assert.Equal(10, First.Length)
                                               End Sub)
     End Sub
