@@ -23,7 +23,7 @@ Public Module Server
         Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
     End Function
 
-    ''' <summary>The fields.txt of every entry in the archive "Archiv" whose Subject is the one given.</summary>
+    ''' <summary>The folders of the entries in the archive "Archiv" whose fields.txt holds the Subject given.</summary>
     Public Function ArchiveEntries(ByVal Subject As String) As List(Of String)
         Return Directory.GetDirectories(Path.Combine(Root, "Archiv")).Where(Function(Entry) File.Exists(Path.Combine(Entry, "fields.txt")) AndAlso File.ReadAllLines(Path.Combine(Entry, "fields.txt")).Contains("Subject=" & Subject)).ToList()
     End Function
