@@ -81,6 +81,8 @@ Public Class ServiceTests
         Dim Jobs As New DAL.MFP4David_plus.DAL.Settings.WorkManager
         Jobs.Add("doc", DocFolder, "Archiv")
         Jobs.Add("fax", FaxFolder, "")
+        ' A folder that is not there is skipped.
+        Jobs.Add("doc", Path.Combine(Work, "offline"), "Archiv")
         Jobs.save(Path.Combine(Work, "Work.xml"))
         Dim Users As New DAL.MFP4David_plus.DAL.Settings.UserManager
         Users.Add("meier", "Hans Meier", False)
@@ -93,6 +95,8 @@ Public Class ServiceTests
         ' too, so it is left there.
         Environment.CurrentDirectory = Work
         Call New Service().Starten()
+        Server.WriteTif(Path.Combine(DocFolder, "dropped.tif"), 1)
+        File.WriteAllText(Path.Combine(DocFolder, "dropped.hps"), "ScannerModelName=HP 9250C")
         Server.WriteTif(Path.Combine(FaxFolder, "dropped.tif"), 1)
         File.WriteAllLines(Path.Combine(FaxFolder, "dropped.hpf"), {"##UserName meier", "##Filename dropped.tif", "##dial 0305"})
         ' Both files are deleted once they have been handled.
@@ -101,8 +105,23 @@ Public Class ServiceTests
             Threading.Thread.Sleep(500)
         Loop
 
-        Assert.NotEmpty(Server.ArchiveEntries("waiting"))
+        ' Each scan is found and filed once, whatever events its file raised.
+        Assert.Single(Server.ArchiveEntries("waiting"))
+        Assert.Single(Server.ArchiveEntries("dropped"))
         Assert.Contains("@@Owner Hans Meier", File.ReadAllLines(OrderFile))
-        Assert.Contains("Dienst gestartet", File.ReadAllText(Path.Combine(Work, "log.txt")))
+        Dim Log As String = File.ReadAllText(Path.Combine(Work, "log.txt"))
+        Assert.Contains("Dienst gestartet", Log)
+        Assert.Equal(2, Log.Split({"Datei gefunden: " & Path.Combine(DocFolder, "dropped.hps")}, StringSplitOptions.None).Length)
+    End Sub
+
+    <Fact>
+    Public Sub RenamingAScanAwayIsNoScan()
+        Dim Work As String = Server.NewFolder()
+        Environment.CurrentDirectory = Work
+        Dim Svc As New Service
+        Svc.OnRenamed(New FileSystemWatcher(Work, "*.hps"), New RenamedEventArgs(WatcherChangeTypes.Renamed, Work, "scan.hps_", "scan.hps"))
+        Assert.False(File.Exists(Path.Combine(Work, "log.txt")))
+        Svc.OnRenamed(New FileSystemWatcher(Work, "*.hps"), New RenamedEventArgs(WatcherChangeTypes.Renamed, Work, "scan.HPS", "scan.hps_"))
+        Assert.Contains("Datei gefunden: " & Path.Combine(Work, "scan.HPS"), File.ReadAllText(Path.Combine(Work, "log.txt")))
     End Sub
 End Class

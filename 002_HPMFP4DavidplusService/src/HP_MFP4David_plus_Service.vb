@@ -13,6 +13,10 @@ Public Class HP_MFP4David_plus_Service
     Dim _FileWatcher As New List(Of System.IO.FileSystemWatcher)
     Private _Worker As New WorkManager
     Private _Users As New UserManager
+    ''' <summary>
+    ''' The files being handled right now; further events for one of them are skipped.
+    ''' </summary>
+    Dim _DateienInArbeit As New HashSet(Of String)
 
     Dim x As New System.Threading.Thread(AddressOf Me.Starten)
     Dim DavidApiVerzeichnis As String
@@ -116,6 +120,8 @@ Public Class HP_MFP4David_plus_Service
     ''' </summary>
     Public Sub OnRenamed(ByVal sender As Object, ByVal e As System.IO.RenamedEventArgs)
 
+        ' A watched file renamed to another name, such as the temporary name in Starten, is no scan.
+        If Not e.Name.ToLower Like CType(sender, System.IO.FileSystemWatcher).Filter Then Exit Sub
         OnChangedOrRenamed(sender, e.FullPath)
     End Sub
 
@@ -124,6 +130,9 @@ Public Class HP_MFP4David_plus_Service
     ''' </summary>
     Public Sub OnChangedOrRenamed(ByVal sender As Object, ByVal sDatei As String)
 
+        SyncLock _DateienInArbeit
+            If Not _DateienInArbeit.Add(sDatei) Then Exit Sub
+        End SyncLock
         Try
             'Laufwerk und Ziel Finden
             Dim ilaufVar As Integer
@@ -152,6 +161,10 @@ Public Class HP_MFP4David_plus_Service
         Catch ex As Exception
             ' A failed file is logged to the event log only and is not retried.
             Me.EventLog.WriteEntry(ex.Message, EventLogEntryType.Error)
+        Finally
+            SyncLock _DateienInArbeit
+                _DateienInArbeit.Remove(sDatei)
+            End SyncLock
         End Try
 
     End Sub
@@ -176,21 +189,29 @@ Public Class HP_MFP4David_plus_Service
             ' Without Work.xml no folder is watched, and the service stays running idle.
             For Each Work As DAL.MFP4David_plus.DAL.Settings.Work In _Worker.WorkList
 
+                Try
                 If Work.Typ = "doc" Then
                     ' Archive folders react to *.hps files, fax folders to *.hpf files.
                     _FileWatcher.Add(New System.IO.FileSystemWatcher(Work.Quelle, "*.hps"))
                 Else
                     _FileWatcher.Add(New System.IO.FileSystemWatcher(Work.Quelle, "*.hpf"))
                 End If
+                Catch ex As Exception
+                    ' A missing or unreachable folder gets a watcher that is never enabled, so the
+                    ' indexes still match, and the other folders are watched.
+                    LogEintrag("Verzeichnis wird nicht überwacht: " & Work.Quelle & " -> " & ex.Message)
+                    _FileWatcher.Add(New System.IO.FileSystemWatcher)
+                    Continue For
+                End Try
 
                 If _FileWatcher.Count <> 0 Then
 
-                    ' A new file usually raises Created and then Changed, so the same file can
-                    ' reach the handler more than once.
+                    ' A new file usually raises Created and then Changed; OnChangedOrRenamed skips
+                    ' those that come while the file is being handled. Reading a file raises none.
                     AddHandler _FileWatcher(_FileWatcher.Count - 1).Changed, AddressOf OnChanged
                     AddHandler _FileWatcher(_FileWatcher.Count - 1).Created, AddressOf OnChanged
                     AddHandler _FileWatcher(_FileWatcher.Count - 1).Renamed, AddressOf OnRenamed
-                    _FileWatcher(_FileWatcher.Count - 1).NotifyFilter = (IO.NotifyFilters.LastAccess Or NotifyFilters.LastWrite Or NotifyFilters.FileName Or NotifyFilters.DirectoryName)
+                    _FileWatcher(_FileWatcher.Count - 1).NotifyFilter = (NotifyFilters.LastWrite Or NotifyFilters.FileName Or NotifyFilters.DirectoryName)
                     ' Watchers are enabled before the renames below so that those renames are
                     ' seen.
                     _FileWatcher(_FileWatcher.Count - 1).EnableRaisingEvents = True
@@ -230,6 +251,8 @@ Public Class HP_MFP4David_plus_Service
 
     End Sub
 
+    ' Watcher events log from several threads at once, so one entry is written at a time.
+    <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)> _
     Public Sub LogEintrag(ByVal sLogEintrag As String)
 
         sLogEintrag = (Now.ToShortDateString & " " & Now.ToLongTimeString & "   " & sLogEintrag)

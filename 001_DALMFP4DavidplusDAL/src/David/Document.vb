@@ -32,6 +32,7 @@ Namespace David
                 DocFileinfo = New FileInfo(DocumentName & ".pdf")
             Else
                 ' No image found: returns False and creates no archive entry.
+                acc.Logoff()
                 Exit Function
             End If
 
@@ -48,6 +49,7 @@ Namespace David
             Try
                 arch = acc.GetArchive(Archive)
             Catch ex As Exception
+                acc.Logoff()
                 Throw New Exception(Archive & " konnte nicht gefunden werden.")
             End Try
 
@@ -79,25 +81,31 @@ Namespace David
 
             ' Logs off before the deletes, so the wait loops below run without a server session.
             acc.Logoff()
-            ' Retries only on IOException, with no limit or pause; any other exception ends the
-            ' function.
+            ' Retries only on IOException, once a second for up to a minute; then that exception, or
+            ' any other at once, ends the function.
+            Dim Versuche As Integer = 0
             While True
                 Try
                     HPSFileInfo.Delete()
                     Exit While
-                Catch ex As System.IO.IOException
-
+                Catch ex As System.IO.IOException When Versuche < 60
+                    Versuche += 1
+                    Threading.Thread.Sleep(1000)
                 End Try
             End While
+            Versuche = 0
             While True
                 Try
                     DocFileinfo.Delete()
 
                     Exit While
-                Catch ex As System.IO.IOException
+                Catch ex As System.IO.IOException When Versuche < 60
                     'Datei ist momentan nicht zum löschen freigegben
+                    Versuche += 1
+                    Threading.Thread.Sleep(1000)
                 End Try
             End While
+            Return True
         End Function
 
     End Class

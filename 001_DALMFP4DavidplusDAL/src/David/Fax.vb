@@ -15,8 +15,8 @@ Namespace David
             Dim DavidUser As Settings.User = Nothing
             For i As Integer = 0 To Users.Count - 1
                 ' Case-insensitive match against the HP owner; the first match wins. An unmatched
-                ' owner is written unchanged and gets Userhold Nein.
-                If Users(i).HpName.ToLower = HPfInfo.Owner.ToLower Then
+                ' owner, or none, is written unchanged and gets Userhold Nein.
+                If Users(i).HpName.ToLower = LCase(HPfInfo.Owner) Then
                     DavidUser = Users(i)
                     Exit For
                 End If

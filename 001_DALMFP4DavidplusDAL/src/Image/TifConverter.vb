@@ -24,8 +24,8 @@ Namespace Image
 
             ' GDI+ needs the stream to stay open for the Bitmap's whole lifetime, so it is closed
             ' only after the saves.
-            Dim ms As FileStream = File.Open(FullFileName, FileMode.Open, FileAccess.Read)
-            Dim bmp As Bitmap = Bitmap.FromStream(ms, False)
+            Using ms As FileStream = File.Open(FullFileName, FileMode.Open, FileAccess.Read)
+            Using bmp As Bitmap = Bitmap.FromStream(ms, False)
             If bmp.GetFrameCount(FrameDimension.Page) > 1 Then
                 For AnzahlSeiten = 0 To bmp.GetFrameCount(FrameDimension.Page) - 1
 
@@ -42,9 +42,8 @@ Namespace Image
                 bmp.Save(NewFilePath & CoverName & ".00" & AnzahlSeiten, ImageFormat.Bmp)
             End If
 
-            ms.Close()
-            ms.Dispose()
-            bmp.Dispose()
+            End Using
+            End Using
 
             ' After the loop, AnzahlSeiten equals the frame count, e.g. 3 for three frames; a
             ' single page returns 1.

@@ -40,10 +40,10 @@ Namespace MFP
 
                     Loop
 
-                    ' Read errors are swallowed. If one occurs, Subject is never set and the other
-                    ' fields keep whatever was read.
+                    ' A read error is passed on to the caller, so no fax is sent with what was read.
                     Me.Subject = "Fax von " & Me.ScannerName
                 Catch ex As Exception
+                    Throw
 
                 Finally
                     sr.Close()
