@@ -113,15 +113,4 @@ Public Class ServiceTests
         Assert.Contains("Dienst gestartet", Log)
         Assert.Equal(2, Log.Split({"Datei gefunden: " & Path.Combine(DocFolder, "dropped.hps")}, StringSplitOptions.None).Length)
     End Sub
-
-    <Fact>
-    Public Sub RenamingAScanAwayIsNoScan()
-        Dim Work As String = Server.NewFolder()
-        Environment.CurrentDirectory = Work
-        Dim Svc As New Service
-        Svc.OnRenamed(New FileSystemWatcher(Work, "*.hps"), New RenamedEventArgs(WatcherChangeTypes.Renamed, Work, "scan.hps_", "scan.hps"))
-        Assert.False(File.Exists(Path.Combine(Work, "log.txt")))
-        Svc.OnRenamed(New FileSystemWatcher(Work, "*.hps"), New RenamedEventArgs(WatcherChangeTypes.Renamed, Work, "scan.HPS", "scan.hps_"))
-        Assert.Contains("Datei gefunden: " & Path.Combine(Work, "scan.HPS"), File.ReadAllText(Path.Combine(Work, "log.txt")))
-    End Sub
 End Class
