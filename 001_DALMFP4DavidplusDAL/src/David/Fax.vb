@@ -57,26 +57,26 @@ Namespace David
 
 
             Dim fi As New IO.FileInfo(FullFileNameHPF)
-            Dim SITTNewSetting As New DAL.MFP.HPF(fi.Directory.FullName, fi.Name)
+            Dim HPFSetting As New DAL.MFP.HPF(fi.Directory.FullName, fi.Name)
 
-            Dim SITTOldDocument As String = My.Computer.FileSystem.GetFileInfo(FullFileNameHPF).DirectoryName & "\" & SITTNewSetting.Image
+            Dim ImageFullFileName As String = My.Computer.FileSystem.GetFileInfo(FullFileNameHPF).DirectoryName & "\" & HPFSetting.Image
 
             ' The trailing separator keeps a sibling folder with the same prefix, such as "C:\in2"
             ' for "C:\in", from passing.
             Dim HPFDirectory As String = IO.Path.GetFullPath(fi.Directory.FullName).TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
             ' Rejects image names such as "..\x.tif" that resolve outside the .hpf directory.
-            If Not IO.Path.GetFullPath(SITTOldDocument).StartsWith(HPFDirectory, StringComparison.OrdinalIgnoreCase) Then
-                Throw New IO.IOException("Der Bildpfad liegt außerhalb des Verzeichnisses der Faxdatei: " & SITTNewSetting.Image)
+            If Not IO.Path.GetFullPath(ImageFullFileName).StartsWith(HPFDirectory, StringComparison.OrdinalIgnoreCase) Then
+                Throw New IO.IOException("Der Bildpfad liegt außerhalb des Verzeichnisses der Faxdatei: " & HPFSetting.Image)
             End If
 
             Dim SeitenAnzahl As Integer
             ' Conversion runs first because the order needs the page count. If it fails, the .hpf
             ' and TIF are kept.
-            SeitenAnzahl = DAL.Image.TifConverter.ConvertTIFtoBMP(SITTOldDocument, DavidApiVerzeichnis)
+            SeitenAnzahl = DAL.Image.TifConverter.ConvertTIFtoBMP(ImageFullFileName, DavidApiVerzeichnis)
 
-            CreateTobitFax(SITTNewSetting, DavidApiVerzeichnis, FullFileNameHPF, SeitenAnzahl, Userlist)
+            CreateTobitFax(HPFSetting, DavidApiVerzeichnis, FullFileNameHPF, SeitenAnzahl, Userlist)
             My.Computer.FileSystem.DeleteFile(FullFileNameHPF)
-            My.Computer.FileSystem.DeleteFile(SITTOldDocument)
+            My.Computer.FileSystem.DeleteFile(ImageFullFileName)
 
         End Sub
     End Class
