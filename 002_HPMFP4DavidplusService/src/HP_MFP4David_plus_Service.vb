@@ -18,7 +18,7 @@ Public Class HP_MFP4David_plus_Service
     ''' </summary>
     Dim _DateienInArbeit As New HashSet(Of String)
 
-    Dim x As New System.Threading.Thread(AddressOf Me.Starten)
+    Dim StartThread As New System.Threading.Thread(AddressOf Me.Starten)
     Dim DavidApiVerzeichnis As String
     Dim Arbeitsverzeichnis As String
 #Region " Vom Windows Dienst Component Designer generierter Code "
@@ -95,7 +95,7 @@ Public Class HP_MFP4David_plus_Service
 
         ' The work runs on its own thread so that OnStart returns to the service control manager
         ' quickly.
-        x.Start()
+        StartThread.Start()
     End Sub
 
     ''' <summary>
@@ -104,7 +104,7 @@ Public Class HP_MFP4David_plus_Service
     Protected Overrides Sub OnStop()
 
         LogEintrag("Dienst beendet")
-        x.Abort()
+        StartThread.Abort()
     End Sub
 
     ''' <summary>
