@@ -13,7 +13,7 @@ Namespace Image
         ''' </summary>
         Public Shared Function ConvertTIFtoBMP(ByVal FullFileName As String, ByVal NewFilePath As String) As Integer
             Dim AnzahlSeiten As Integer = 1
-            Dim CoverName As String
+            Dim BaseName As String
 
             ' The extension is compared in lower case, so ".TIF" is accepted.
             If My.Computer.FileSystem.GetFileInfo(FullFileName).Extension.ToLower <> ".tif" Then Throw New Exception("Datentyp des Sourcefiles ist ungültig")
@@ -30,16 +30,16 @@ Namespace Image
                 For AnzahlSeiten = 0 To bmp.GetFrameCount(FrameDimension.Page) - 1
 
                     bmp.SelectActiveFrame(FrameDimension.Page, AnzahlSeiten)
-                    CoverName = My.Computer.FileSystem.GetFileInfo(FullFileName).Name.Replace(".tif", "")
-                    CoverName = CoverName.Replace(".TIF", "")
+                    BaseName = My.Computer.FileSystem.GetFileInfo(FullFileName).Name.Replace(".tif", "")
+                    BaseName = BaseName.Replace(".TIF", "")
 
-                    bmp.Save(NewFilePath & CoverName & ".00" & CStr(AnzahlSeiten + 1), ImageFormat.Bmp)
+                    bmp.Save(NewFilePath & BaseName & ".00" & CStr(AnzahlSeiten + 1), ImageFormat.Bmp)
                 Next
             Else
-                CoverName = My.Computer.FileSystem.GetFileInfo(FullFileName).Name.Replace(".tif", "")
-                CoverName = CoverName.Replace(".TIF", "")
+                BaseName = My.Computer.FileSystem.GetFileInfo(FullFileName).Name.Replace(".tif", "")
+                BaseName = BaseName.Replace(".TIF", "")
 
-                bmp.Save(NewFilePath & CoverName & ".00" & AnzahlSeiten, ImageFormat.Bmp)
+                bmp.Save(NewFilePath & BaseName & ".00" & AnzahlSeiten, ImageFormat.Bmp)
             End If
 
             End Using
