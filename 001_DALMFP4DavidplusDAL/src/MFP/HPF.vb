@@ -40,11 +40,7 @@ Namespace MFP
 
                     Loop
 
-                    ' A read error is passed on to the caller, so no fax is sent with what was read.
                     Me.Subject = "Fax von " & Me.ScannerName
-                Catch ex As Exception
-                    Throw
-
                 Finally
                     sr.Close()
                 End Try
