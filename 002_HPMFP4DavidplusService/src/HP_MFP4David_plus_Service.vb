@@ -225,18 +225,15 @@ Public Class HP_MFP4David_plus_Service
             Try
 
                 For Each Work As DAL.MFP4David_plus.DAL.Settings.Work In _Worker.WorkList
-                    Dim Verzeichnis As String
-                    Verzeichnis = Work.Quelle
-
                     Dim sDatei As String
-                    Dim FileListe() As String = System.IO.Directory.GetFiles(Verzeichnis, "*.hps")
+                    Dim FileListe() As String = System.IO.Directory.GetFiles(Work.Quelle, "*.hps")
                     For Each sDatei In FileListe
                         My.Computer.FileSystem.RenameFile(sDatei, System.IO.Path.GetFileName(sDatei) & "_")
                         My.Computer.FileSystem.RenameFile(sDatei & "_", System.IO.Path.GetFileName(sDatei))
                     Next
 
                     Dim sDateiF As String
-                    Dim FileListeF() As String = System.IO.Directory.GetFiles(Verzeichnis, "*.hpf")
+                    Dim FileListeF() As String = System.IO.Directory.GetFiles(Work.Quelle, "*.hpf")
                     For Each sDateiF In FileListeF
                         My.Computer.FileSystem.RenameFile(sDateiF, System.IO.Path.GetFileName(sDateiF) & "_")
                         My.Computer.FileSystem.RenameFile(sDateiF & "_", System.IO.Path.GetFileName(sDateiF))

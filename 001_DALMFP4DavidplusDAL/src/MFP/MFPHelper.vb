@@ -3,8 +3,7 @@ Namespace MFP
 
         Public Shared Function StringClean(ByVal value As String) As String
             ' Trims only space characters, not tabs or line breaks.
-            value = value.Trim(" ")
-            Return value
+            Return value.Trim(" ")
         End Function
 
 
